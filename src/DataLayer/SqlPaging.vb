@@ -698,15 +698,15 @@ Description("设置链接数据库的字符串.")> _
         writer.AddAttribute(HtmlTextWriterAttribute.Width, "100%", False)
         writer.RenderBeginTag(HtmlTextWriterTag.Table)
         writer.RenderBeginTag(HtmlTextWriterTag.Tr)
-        writer.RenderBeginTag(HtmlTextWriterTag.Td)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Width, "50%")
+        writer.RenderBeginTag(HtmlTextWriterTag.Td)
         ' Rebuilt on each render from the stored counts, so it replaces any text given through
         ' PageInfoText.
         labPageInfo.Text = "共 " + CStr(RecordCount) + "条记录 共 " + CStr(PageCount) + " 页 当前第" + CStr(CurrentPageIndex) + "页"
         labPageInfo.RenderControl(writer)
         writer.RenderEndTag()
-        writer.RenderBeginTag(HtmlTextWriterTag.Td)
         writer.AddStyleAttribute(HtmlTextWriterStyle.Width, "50%")
+        writer.RenderBeginTag(HtmlTextWriterTag.Td)
         labPageInfoText_01.RenderControl(writer)
         writer.WriteLine(" ")
         txtPageSize.RenderControl(writer)
