@@ -85,4 +85,78 @@ Public Class PagingTests
         Assert.Equal(0, pager.RecordCount)
         Assert.Equal(0, pager.PageCount)
     End Sub
+    ' Raises a child's postback as ASP.NET does when that child posted the page.
+    Private Shared Sub Click(pager As SqlPaging, child As String)
+        CType(pager.FindControl(child), IPostBackEventHandler).RaisePostBackEvent("")
+    End Sub
+
+    Private Shared Sub Type(pager As SqlPaging, box As String, text As String)
+        CType(pager.FindControl(box), TextBox).Text = text
+    End Sub
+
+    Private Shared Function Ids(first As Integer, last As Integer) As IEnumerable(Of String)
+        Return Enumerable.Range(first, last - first + 1).Select(Function(id) id.ToString())
+    End Function
+
+    <Fact>
+    Public Sub NextAndPreviousStayWithinThePages()
+        Dim grid As New GridView With {.ID = "grid"}
+        Dim pager = Bind(grid)
+        For Each move In {("lbNextPage", 2), ("lbNextPage", 3), ("lbNextPage", 3), ("lbPrevPage", 2), ("lbPrevPage", 1), ("lbPrevPage", 1)}
+            Click(pager, move.Item1)
+            Assert.Equal(move.Item2, pager.CurrentPageIndex)
+            Assert.Equal(Ids(move.Item2 * 10 - 9, Math.Min(move.Item2 * 10, 23)), Column(grid, 0))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub LastAndFirstJumpToTheEnds()
+        Dim grid As New GridView With {.ID = "grid"}
+        Dim pager = Bind(grid)
+        Click(pager, "lbLastPage")
+        Assert.Equal(3, pager.CurrentPageIndex)
+        Assert.Equal(Ids(21, 23), Column(grid, 0))
+        Click(pager, "lbFirstPage")
+        Assert.Equal(Ids(1, 10), Column(grid, 0))
+    End Sub
+
+    <Theory>
+    <InlineData("2", 2)>
+    <InlineData("7", 3)>
+    <InlineData("-2", 1)>
+    <InlineData("abc", 2)>
+    Public Sub GoToLinkClampsThePage(typed As String, expected As Integer)
+        Dim grid As New GridView With {.ID = "grid"}
+        Dim pager = Bind(grid)
+        Click(pager, "lbNextPage")
+        Type(pager, "txtPageIndex", typed)
+        Click(pager, "lbGotoPage")
+        Assert.Equal(expected, pager.CurrentPageIndex)
+        Assert.Equal(expected.ToString(), pager.PageIndex)
+        Assert.Equal(Ids(expected * 10 - 9, Math.Min(expected * 10, 23)), Column(grid, 0))
+    End Sub
+
+    <Fact>
+    Public Sub GoToImageButtonClampsThePage()
+        Dim grid As New GridView With {.ID = "grid"}
+        Dim pager = Bind(grid, Sub(p) p.GoToStyle = StyleGoTo.ImageButton)
+        Type(pager, "txtPageIndex", "7")
+        Dim button = pager.FindControl("ibGotoPage")
+        Dim posted As New Specialized.NameValueCollection From {{button.UniqueID & ".x", "12"}, {button.UniqueID & ".y", "8"}}
+        CType(button, IPostBackDataHandler).LoadPostData(button.UniqueID, posted)
+        CType(button, IPostBackEventHandler).RaisePostBackEvent("")
+        Assert.Equal(3, pager.CurrentPageIndex)
+        Assert.Equal("3", pager.PageIndex)
+        Assert.Equal(Ids(21, 23), Column(grid, 0))
+    End Sub
+
+    <Fact>
+    Public Sub TypedPageSizeRepagesOnTheNextClick()
+        Dim grid As New GridView With {.ID = "grid"}
+        Dim pager = Bind(grid)
+        Type(pager, "txtPageSize", "5")
+        Click(pager, "lbNextPage")
+        Assert.Equal(Ids(6, 10), Column(grid, 0))
+        Assert.Equal(5, pager.PageCount)
+    End Sub
 End Class
