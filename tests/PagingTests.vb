@@ -28,11 +28,15 @@ Public Class PagingTests
         Return grid.Rows.Cast(Of GridViewRow)().Select(Function(row) row.Cells(index).Text).ToArray()
     End Function
 
+    Private Shared Function Ids(first As Integer, last As Integer) As IEnumerable(Of String)
+        Return Enumerable.Range(first, last - first + 1).Select(Function(id) id.ToString())
+    End Function
+
     <Fact>
     Public Sub GridShowsFirstPageInKeyOrder()
         Dim grid As New GridView With {.ID = "grid"}
         Dim pager = Bind(grid)
-        Assert.Equal(Enumerable.Range(1, 10).Select(Function(id) id.ToString()), Column(grid, 0))
+        Assert.Equal(Ids(1, 10), Column(grid, 0))
         Assert.Equal("Green Tea", grid.Rows(0).Cells(1).Text)
         Assert.Equal(23, pager.RecordCount)
         Assert.Equal(3, pager.PageCount)
@@ -93,10 +97,6 @@ Public Class PagingTests
     Private Shared Sub Type(pager As SqlPaging, box As String, text As String)
         CType(pager.FindControl(box), TextBox).Text = text
     End Sub
-
-    Private Shared Function Ids(first As Integer, last As Integer) As IEnumerable(Of String)
-        Return Enumerable.Range(first, last - first + 1).Select(Function(id) id.ToString())
-    End Function
 
     <Fact>
     Public Sub NextAndPreviousStayWithinThePages()
