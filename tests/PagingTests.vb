@@ -158,5 +158,9 @@ Public Class PagingTests
         Click(pager, "lbNextPage")
         Assert.Equal(Ids(6, 10), Column(grid, 0))
         Assert.Equal(5, pager.PageCount)
+        Type(pager, "txtPageSize", "20")
+        Click(pager, "lbLastPage")
+        Assert.Equal(2, pager.CurrentPageIndex)
+        Assert.Equal(Ids(21, 23), Column(grid, 0))
     End Sub
 End Class

@@ -808,6 +808,12 @@ Description("设置链接数据库的字符串.")> _
             ' page, Fix(24 / 10) + 1 = 3; with 20 records, Fix(19 / 10) + 1 = 2. With 0 records,
             ' Fix truncates -0.1 to 0, so the count is still 1.
             ViewState("PageCount") = (Fix((intRecordCount - 1) / PageSize)) + 1
+            ' The clicks check the page against the count of the previous bind, which a new page
+            ' size makes stale: a page past the new count becomes the last page.
+            If CurrentPageIndex > PageCount Then
+                CurrentPageIndex = PageCount
+                cmd.Parameters("@PageNumber").Value = CurrentPageIndex
+            End If
 
             ' The adapter runs the same command again to fetch the rows, so the procedure executes
             ' twice per bind and the count comes from the first run.
