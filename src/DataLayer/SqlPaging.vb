@@ -28,7 +28,7 @@ DefaultProperty("PageInfo"), _
     Private _DefaultImageUrl As String              ' ImageButton 图片
     Private _HoverImageUrl As String                ' ImageButton 图片
     Private _PressedImageUrl As String              ' ImageButton 图片
-    Private _controlToPaginat As Control            ' 分页控件
+    Private _controlToPaginate As Control           ' 分页控件
 
     '+++ 页信息
     Private labPageInfo As System.Web.UI.WebControls.Label
@@ -835,19 +835,19 @@ Description("设置链接数据库的字符串.")> _
         Else
             ' Page.FindControl searches only the page's own naming container, so a target inside a
             ' content page or another naming container is not found and nothing is bound.
-            _controlToPaginat = Page.FindControl(ControlToPaginate)
-            If _controlToPaginat Is Nothing Then
+            _controlToPaginate = Page.FindControl(ControlToPaginate)
+            If _controlToPaginate Is Nothing Then
                 Exit Sub
             End If
             ' Only GridView and DataList targets are filled; any other control type is left
             ' unbound without an error.
-            If TypeOf _controlToPaginat Is GridView Then
-                GridView = _controlToPaginat
+            If TypeOf _controlToPaginate Is GridView Then
+                GridView = _controlToPaginate
                 GridView.DataSource = GoToPage()
                 GridView.DataBind()
             End If
-            If TypeOf _controlToPaginat Is DataList Then
-                DataList = _controlToPaginat
+            If TypeOf _controlToPaginate Is DataList Then
+                DataList = _controlToPaginate
                 ' DataList is given the table's DefaultView, while GridView gets the table itself.
                 DataList.DataSource = GoToPage().DefaultView
                 DataList.DataBind()
