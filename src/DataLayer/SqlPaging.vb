@@ -826,8 +826,8 @@ Description("设置链接数据库的字符串.")> _
 
     ' 把数据绑定到控件
     Public Overrides Sub DataBind()
-        Dim GridView As New GridView
-        Dim DataList As New DataList
+        Dim GridView As GridView
+        Dim DataList As DataList
 
         ' An empty target name binds nothing and leaves the stored counts as they were.
         If ControlToPaginate = "" Then
